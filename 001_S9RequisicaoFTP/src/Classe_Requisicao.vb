@@ -18,7 +18,7 @@ Public Class Classe_Requisicao
     Public Sub Conectar()
         ' Logs on only when not already connected, so repeated calls reuse the open session.
         If Not Controlador_FTP.Connected Then
-            Controlador_FTP.RemoteHost = "192.168.0.6"
+            Controlador_FTP.RemoteHost = My.Settings.Servidor_FTP
             Controlador_FTP.User = "backup"
             Controlador_FTP.Password = "<FTP_PASSWORD>"
             ' Clears path and file left by an earlier request before logging on.

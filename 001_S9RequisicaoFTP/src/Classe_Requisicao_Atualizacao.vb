@@ -123,7 +123,7 @@ Public Class Classe_Requisicao_Atualizacao
             'COLOCA TRANSFERENCIA COMO BINARIA
             _OBJ.Controlador_FTP.TransferMode = FtpTransferModes.tmBinary
             _OBJ.Controlador_FTP.StartByte = 0
-            _Tamanho_Arquivo = Controlador_FTP.FileSize
+            _Tamanho_Arquivo = _OBJ.Controlador_FTP.FileSize
 
             Try
 
@@ -142,7 +142,7 @@ Public Class Classe_Requisicao_Atualizacao
 
             Finally
 
-                Desconectar()
+                _OBJ.Desconectar()
 
             End Try
 
@@ -215,7 +215,7 @@ Public Class Classe_Requisicao_Atualizacao
 
         Else
 
-            Desconectar()
+            _OBJ.Desconectar()
             Return ""
 
         End If

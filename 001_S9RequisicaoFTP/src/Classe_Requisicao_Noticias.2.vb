@@ -1,4 +1,4 @@
-Public Class Classe_Requisicao_Noticias
+Partial Public Class Classe_Requisicao_Noticias
     Inherits Classe_Requisicao
 
 

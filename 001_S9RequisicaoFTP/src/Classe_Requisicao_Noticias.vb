@@ -1,4 +1,4 @@
-Public Class Classe_Requisicao_Noticias
+Partial Public Class Classe_Requisicao_Noticias
     Inherits Classe_Requisicao
 
     Public Event Requisicao_Noticia_Concluida(ByVal Caminho_Arquivo_Noticia As String)
@@ -27,6 +27,8 @@ Public Class Classe_Requisicao_Noticias
             S9_Ambiente.S9_Arquivos.Criar_Pasta(String.Concat("D:/ZalbeVia/TMP/", Data_Requisicao.Year, "/", Data_Requisicao.Month, "/", Data_Requisicao.Day, "/"))
 
             For Each Arquivo In Arquivos
+
+                Controlador_FTP.RemoteFile = String.Concat("mas/", Arquivo.FileName)
 
                 ' Only these five exact names are downloaded. A missing one is simply not
                 ' fetched and raises no error.

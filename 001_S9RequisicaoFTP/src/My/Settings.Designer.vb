@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("192.168.0.6")>  _
+        Public ReadOnly Property Servidor_FTP() As String
+            Get
+                Return CType(Me("Servidor_FTP"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
