@@ -106,15 +106,17 @@ namespace Jaltario.Services.Azure.TableService
         #region Public Methods
         public IEnumerable<T> GetLatestSampleDataHistory(int count)
         {
-            // Newest first by the server Timestamp; count of 0 returns nothing.
-            return GetQuery().OrderByDescending(e => e.Timestamp).Take(count);
+            // Newest first by the server Timestamp, sorted once the rows are read, since table
+            // storage orders only by PartitionKey and RowKey; count of 0 returns nothing.
+            return GetQuery().AsEnumerable().OrderByDescending(e => e.Timestamp).Take(count);
         }
 
         public void RemoveObsoleteSampleDataFromHistory(int skipCount)
         {
             // Keeps the skipCount newest rows and deletes the rest one by one, each with a fresh
-            // lookup and its own round trip; with 10 rows and skipCount 3, 7 deletes.
-            foreach (var item in GetQuery().OrderByDescending(e => e.Timestamp).Skip(skipCount))
+            // lookup and its own round trip; with 10 rows and skipCount 3, 7 deletes. Sorting and
+            // skipping run on the rows once read, as table storage supports neither.
+            foreach (var item in GetQuery().AsEnumerable().OrderByDescending(e => e.Timestamp).Skip(skipCount))
             {
                 RemoveByRowKey(item.RowKey);
             }
