@@ -41,7 +41,7 @@ namespace Jaltario.Services.Azure.Exemplo
             {
                 Console.WriteLine("  " + string.Join(", ", typeof(InfoClienteTableEntity).GetProperties()
                     .Where(p => p.GetValue(row) != null)
-                    .Select(p => p.Name + "=" + p.GetValue(row))));
+                    .Select(p => p.Name + "=" + (p.GetValue(row) is DateTime time ? time.ToString("o") : p.GetValue(row)))));
             }
         }
     }
