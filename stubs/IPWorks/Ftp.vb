@@ -4,9 +4,8 @@
 Imports System.IO
 Imports FluentFTP
 
+' FluentFTP downloads in binary mode by default.
 Public Enum FtpTransferModes
-    tmDefault
-    tmASCII
     tmBinary
 End Enum
 
@@ -88,7 +87,6 @@ Public Class Ftp
     End Sub
 
     Private Sub Baixar(Destino As Stream)
-        _Cliente.Config.DownloadDataType = If(TransferMode = FtpTransferModes.tmASCII, FtpDataType.ASCII, FtpDataType.Binary)
         If Not _Cliente.DownloadStream(Destino, Caminho_Remoto(), StartByte,
                                        Sub(p) RaiseEvent OnTransfer(Me, New FtpTransferEventArgs With {.BytesTransferred = p.TransferredBytes})) Then
             Throw New IOException("Download failed: " & Caminho_Remoto())
