@@ -40,8 +40,9 @@ namespace Jaltario.Services.Azure.Exemplo
             foreach (var row in rows)
             {
                 Console.WriteLine("  " + string.Join(", ", typeof(InfoClienteTableEntity).GetProperties()
-                    .Where(p => p.GetValue(row) != null)
-                    .Select(p => p.Name + "=" + (p.GetValue(row) is DateTime time ? time.ToString("o") : p.GetValue(row)))));
+                    .Select(p => new { p.Name, Value = p.GetValue(row) })
+                    .Where(p => p.Value != null)
+                    .Select(p => p.Name + "=" + (p.Value is DateTime time ? time.ToString("o") : p.Value))));
             }
         }
     }

@@ -102,14 +102,8 @@ namespace TableStorage
 
             if (request.HttpMethod == "POST")
             {
-                var entity = new JObject();
-                foreach (var property in JObject.Parse(body).Properties())
-                {
-                    // Annotations of the client and null values are not stored, as in the real service.
-                    if (!property.Name.StartsWith("odata.") && property.Value.Type != JTokenType.Null && property.Name != "Timestamp")
-                        entity.Add(property.Name, property.Value);
-                }
-                string partitionKey = (string)entity["PartitionKey"], rowKey = (string)entity["RowKey"];
+                JObject sent = JObject.Parse(body);
+                string partitionKey = (string)sent["PartitionKey"], rowKey = (string)sent["RowKey"];
                 string rowId = RowId(partitionKey, rowKey);
                 if (rows.ContainsKey(rowId)) { Reply(response, 409, Error("EntityAlreadyExists", "The specified entity already exists.")); return; }
 
@@ -119,7 +113,9 @@ namespace TableStorage
                 string stamp = timestamp.ToString("yyyy-MM-ddTHH:mm:ss.fffffffZ");
                 string etag = "W/\"datetime'" + Uri.EscapeDataString(stamp) + "'\"";
                 var stored = new JObject { ["odata.etag"] = etag, ["PartitionKey"] = partitionKey, ["RowKey"] = rowKey, ["Timestamp"] = stamp };
-                foreach (var property in entity.Properties().Where(p => !stored.ContainsKey(p.Name)))
+                // Annotations of the client and null values are not stored, as in the real service;
+                // the server sets Timestamp.
+                foreach (var property in sent.Properties().Where(p => !p.Name.StartsWith("odata.") && p.Value.Type != JTokenType.Null && !stored.ContainsKey(p.Name)))
                     stored.Add(property.Name, property.Value);
                 rows[rowId] = stored;
 
