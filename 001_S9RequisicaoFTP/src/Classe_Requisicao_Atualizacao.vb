@@ -114,12 +114,13 @@ Public Class Classe_Requisicao_Atualizacao
         Catch ex As Exception
 
             _Erro = ex
+            _OBJ.Desconectar()
             Return ""
 
         End Try
 
         If _OBJ.Controlador_FTP.FileExists Then
-            Dim _Stream_Versoes_Ftp As New FileStream(Ambiente.Sistema.StartUpPath & "\Versoes_Sistema.txt", FileMode.OpenOrCreate)
+            Dim _Stream_Versoes_Ftp As New FileStream(Ambiente.Sistema.StartUpPath & "\Versoes_Sistema.txt", FileMode.Create)
             'COLOCA TRANSFERENCIA COMO BINARIA
             _OBJ.Controlador_FTP.TransferMode = FtpTransferModes.tmBinary
             _OBJ.Controlador_FTP.StartByte = 0
@@ -134,14 +135,15 @@ Public Class Classe_Requisicao_Atualizacao
                 _OBJ.Controlador_FTP.SetDownloadStream(_Stream_Versoes_Ftp)
                 _OBJ.Controlador_FTP.Download()
                 _Nao_Considerar_Transferencia = False
-                _Stream_Versoes_Ftp.Dispose()
 
             Catch ex As Exception
 
                 _Erro = ex
+                Return ""
 
             Finally
 
+                _Stream_Versoes_Ftp.Dispose()
                 _OBJ.Desconectar()
 
             End Try
@@ -181,19 +183,22 @@ Public Class Classe_Requisicao_Atualizacao
             Dim _Versao_Homolog As String = ""
             Dim _Versao_Estado As String = ""
 
+            If _Linhas_Resultado.Count = 0 Then Return ""
+
             If _Linhas_Resultado.Count > 1 Then
 
                 'verifica versao estado pedido
+                'sem linha do estado usa a primeira do sistema
                 'compara versao homolog com estado
                 'se a atualizacao de homolog for 
                 'superior a do estado pede atualizacao
 
-                Dim _Linha_Versao_Homolog_Estado As String = (From F As String In _Linhas_Resultado
-                                                              Where F.Contains(Estado)).First
+                Dim _Linha_Versao_Homolog_Estado As String = If((From F As String In _Linhas_Resultado
+                                                                 Where F.Contains(Estado)).FirstOrDefault, _Linhas_Resultado.First)
                 _Versao_Homolog = _Linha_Versao_Homolog_Estado.Split("|")(2)
 
-                Dim _Linha_Senha_Homolog_Estado As String = (From F As String In _Linhas_Resultado
-                                                             Where F.Contains(Estado)).First
+                Dim _Linha_Senha_Homolog_Estado As String = If((From F As String In _Linhas_Resultado
+                                                                Where F.Contains(Estado)).FirstOrDefault, _Linhas_Resultado.First)
                 _Versao_Estado = _Linha_Senha_Homolog_Estado.Split("|")(4)
             Else
 
@@ -237,25 +242,42 @@ Public Class Classe_Requisicao_Atualizacao
         'VARIAVEIS DE DOWNLOAD
         Dim _Caminho_Atualizacao As String = Raiz_Padrao & "SHOP9/Atualizacoes/"
 
-        Dim _Stream_Instalador_Ftp As New FileStream(_Caminho_Salvar_Atu & "\InstaladorAtualizacao.exe", FileMode.OpenOrCreate)
+        Dim _Stream_Instalador_Ftp As New FileStream(_Caminho_Salvar_Atu & "\InstaladorAtualizacao.exe", FileMode.Create)
 
-        'COLOCA TRANSFERENCIA COMO BINARIA
-        Controlador_FTP.TransferMode = FtpTransferModes.tmBinary
+        Try
 
-        Conectar()
+            'COLOCA TRANSFERENCIA COMO BINARIA
+            Controlador_FTP.TransferMode = FtpTransferModes.tmBinary
 
-        'PEGA PASTA PADRAO SISTEMAS    
-        Controlador_FTP.RemotePath = _Caminho_Atualizacao & _Versao_Atual
+            Conectar()
 
-        'GUARDA TAMANHO ARQUIVO
-        Controlador_FTP.RemoteFile = "InstaladorAtualizacao.exe"
-        _Tamanho_Arquivo = Controlador_FTP.FileSize
+            'PEGA PASTA PADRAO SISTEMAS    
+            Controlador_FTP.RemotePath = _Caminho_Atualizacao & _Versao_Atual
 
-        'BAIXA INSTALADOR
-        Controlador_FTP.StartByte = 0
-        Controlador_FTP.SetDownloadStream(_Stream_Instalador_Ftp)
+            'GUARDA TAMANHO ARQUIVO
+            Controlador_FTP.RemoteFile = "InstaladorAtualizacao.exe"
+            _Tamanho_Arquivo = Controlador_FTP.FileSize
+
+            'BAIXA INSTALADOR
+            Controlador_FTP.StartByte = 0
+            Controlador_FTP.SetDownloadStream(_Stream_Instalador_Ftp)
+
+        Catch ex As Exception
+
+            Desconectar()
+            _Stream_Instalador_Ftp.Dispose()
+            RaiseEvent Processo_Concluido(New Processo_Concluido_Atualizacao_EventArgs With {.Erro = ex})
+            Return
+
+        End Try
 
         Await Task.Run(Sub() Controlador_FTP.Download()).ContinueWith(Sub(x As Task)
+
+                                                                          'DESCONECTA
+                                                                          Desconectar()
+
+                                                                          'DELETA STREAM
+                                                                          _Stream_Instalador_Ftp.Dispose()
 
                                                                           If Not x.Exception Is Nothing Then
                                                                               RaiseEvent Processo_Concluido(New Processo_Concluido_Atualizacao_EventArgs With {
@@ -268,12 +290,6 @@ Public Class Classe_Requisicao_Atualizacao
                                                                                                                                                                .Senha_Atualizacao = _Senha_Atualizacao
                                                                                                                                                                })
                                                                           End If
-
-                                                                          'DESCONECTA
-                                                                          Desconectar()
-
-                                                                          'DELETA STREAM
-                                                                          _Stream_Instalador_Ftp.Dispose()
 
                                                                       End Sub)
 

@@ -3,7 +3,7 @@ Partial Public Class Classe_Requisicao_Noticias
 
     Public Event Requisicao_Noticia_Concluida(ByVal Caminho_Arquivo_Noticia As String)
 
-    Public Async Sub Requisitar_Noticia(ByVal Data_Requisicao As Date, Optional ByVal Criar_Arquivo_Compactado As Boolean = True)
+    Public Sub Requisitar_Noticia(ByVal Data_Requisicao As Date, Optional ByVal Criar_Arquivo_Compactado As Boolean = True)
 
         Dim Pasta_Requisicao As String = Nothing
         Dim Arquivos As nsoftware.IPWorks.DirEntry() = Nothing
