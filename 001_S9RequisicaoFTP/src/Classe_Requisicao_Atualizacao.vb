@@ -159,7 +159,7 @@ Public Class Classe_Requisicao_Atualizacao
                     'reader nao encontrou linha
                 Else
 
-                    If _Linha.Contains(Ler_Nome(_Tipo_Atualiazcao)) Then
+                    If _Linha.Contains(Ler_Nome(_Tipo_Atualiazcao) & "|") Then
                         'if que verifica se está lendo o sistema atual
                         'se sim adiciona em lista para utilizar depois
                         _Linhas_Resultado.Add(_Linha)

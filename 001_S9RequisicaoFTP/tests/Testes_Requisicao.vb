@@ -84,9 +84,10 @@ Public Class Testes_Requisicao
     Public Sub Verifica_Versao_Atualizada_picks_the_line_of_the_system_and_state()
         Assert.Equal("9.4.1", New Classe_Requisicao_Atualizacao(Sistema_Atualizar.Fiscal).Verifica_Versao_Atualizada("RJ"))
         Assert.Equal("3.2.0", New Classe_Requisicao_Atualizacao(Sistema_Atualizar.Backup).Verifica_Versao_Atualizada("SP"))
-        ' A state with no line of its own takes the system's first line; a system with no line gives "".
+        ' A state with no line of its own takes the system's first line; a system with no line gives "",
+        ' and Shop9Atu has none, as it is only the start of Shop9Atu_Backup.
         Assert.Equal("9.4.2", New Classe_Requisicao_Atualizacao(Sistema_Atualizar.Fiscal).Verifica_Versao_Atualizada("MG"))
-        Assert.Equal("", New Classe_Requisicao_Atualizacao(Sistema_Atualizar.CNAB).Verifica_Versao_Atualizada("SP"))
+        Assert.Equal("", New Classe_Requisicao_Atualizacao(Sistema_Atualizar.Shop9).Verifica_Versao_Atualizada("SP"))
     End Sub
 
     <Fact>
