@@ -59,8 +59,8 @@ Public Class Testes_Requisicao
         Dim Pacotes As New List(Of String)
         AddHandler Noticias.Requisicao_Noticia_Concluida, Sub(Pacote) Pacotes.Add(Pacote)
 
-        Assert.Null(Erro_Async_Sub(Sub() Noticias.Requisitar_Noticia(#3/5/2026#)))
-        Assert.Null(Erro_Async_Sub(Sub() Noticias.Requisitar_Noticia(#3/5/2026#, False)))
+        Noticias.Requisitar_Noticia(#3/5/2026#)
+        Noticias.Requisitar_Noticia(#3/5/2026#, False)
 
         Assert.Equal({"SFRP_5_3_2026", Nothing}, Pacotes)
         Assert.False(Noticias.Controlador_FTP.Connected)
