@@ -76,7 +76,7 @@ Public Class Classe_Requisicao_Atualizacao
 #Region "Declarações"
 
     Dim _Nao_Considerar_Transferencia As Boolean = False
-    Dim _Tipo_Atualiazcao As Sistema_Atualizar
+    Dim _Tipo_Atualizacao As Sistema_Atualizar
     Dim _Tamanho_Arquivo As Long = 0
     Dim _Versao_Atual As String = ""
     Dim _Senha_Atualizacao As String = ""
@@ -91,7 +91,7 @@ Public Class Classe_Requisicao_Atualizacao
 
     Sub New(ByVal Sistema_Atualizar As Sistema_Atualizar)
 
-        _Tipo_Atualiazcao = Sistema_Atualizar
+        _Tipo_Atualizacao = Sistema_Atualizar
         'adiciona evento de transferencia ao controlador padrao
         AddHandler Controlador_FTP.OnTransfer, AddressOf Controlador_FTP_OnTransfer
     End Sub
@@ -159,7 +159,7 @@ Public Class Classe_Requisicao_Atualizacao
                     'reader nao encontrou linha
                 Else
 
-                    If _Linha.Contains(Ler_Nome(_Tipo_Atualiazcao) & "|") Then
+                    If _Linha.Contains(Ler_Nome(_Tipo_Atualizacao) & "|") Then
                         'if que verifica se está lendo o sistema atual
                         'se sim adiciona em lista para utilizar depois
                         _Linhas_Resultado.Add(_Linha)
@@ -181,7 +181,7 @@ Public Class Classe_Requisicao_Atualizacao
             'e outra de homolog
 
             Dim _Versao_Homolog As String = ""
-            Dim _Versao_Estado As String = ""
+            Dim _Senha_Estado As String = ""
 
             If _Linhas_Resultado.Count = 0 Then Return ""
 
@@ -199,7 +199,7 @@ Public Class Classe_Requisicao_Atualizacao
 
                 Dim _Linha_Senha_Homolog_Estado As String = If((From F As String In _Linhas_Resultado
                                                                 Where F.Contains(Estado)).FirstOrDefault, _Linhas_Resultado.First)
-                _Versao_Estado = _Linha_Senha_Homolog_Estado.Split("|")(4)
+                _Senha_Estado = _Linha_Senha_Homolog_Estado.Split("|")(4)
             Else
 
                 Dim _Linha_Versao_Unica As String = (From F As String In _Linhas_Resultado
@@ -209,12 +209,12 @@ Public Class Classe_Requisicao_Atualizacao
 
                 Dim _Linha_Senha_Unica As String = (From F As String In _Linhas_Resultado
                                                     Select F).First
-                _Versao_Estado = _Linha_Senha_Unica.Split("|")(4)
+                _Senha_Estado = _Linha_Senha_Unica.Split("|")(4)
 
             End If
 
             _Versao_Atual = _Versao_Homolog
-            _Senha_Atualizacao = _Versao_Estado
+            _Senha_Atualizacao = _Senha_Estado
 
             Return _Versao_Atual
 
