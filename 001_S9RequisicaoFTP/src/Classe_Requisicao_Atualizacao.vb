@@ -103,7 +103,6 @@ Public Class Classe_Requisicao_Atualizacao
         'CLASSE DE RETORNO
         Dim _Caminho_Atualizacao As String = Raiz_Padrao & "SHOP9/Atualizacoes/"
         Dim _OBJ As New Classe_Requisicao
-        Dim _Erro As Exception = Nothing
 
         Try
 
@@ -113,7 +112,6 @@ Public Class Classe_Requisicao_Atualizacao
 
         Catch ex As Exception
 
-            _Erro = ex
             _OBJ.Desconectar()
             Return ""
 
@@ -138,7 +136,6 @@ Public Class Classe_Requisicao_Atualizacao
 
             Catch ex As Exception
 
-                _Erro = ex
                 Return ""
 
             Finally
@@ -193,23 +190,15 @@ Public Class Classe_Requisicao_Atualizacao
                 'se a atualizacao de homolog for 
                 'superior a do estado pede atualizacao
 
-                Dim _Linha_Versao_Homolog_Estado As String = If((From F As String In _Linhas_Resultado
-                                                                 Where F.Contains(Estado)).FirstOrDefault, _Linhas_Resultado.First)
-                _Versao_Homolog = _Linha_Versao_Homolog_Estado.Split("|")(2)
-
-                Dim _Linha_Senha_Homolog_Estado As String = If((From F As String In _Linhas_Resultado
-                                                                Where F.Contains(Estado)).FirstOrDefault, _Linhas_Resultado.First)
-                _Senha_Estado = _Linha_Senha_Homolog_Estado.Split("|")(4)
+                Dim _Linha_Homolog_Estado As String = If((From F As String In _Linhas_Resultado
+                                                          Where F.Contains(Estado)).FirstOrDefault, _Linhas_Resultado.First)
+                _Versao_Homolog = _Linha_Homolog_Estado.Split("|")(2)
+                _Senha_Estado = _Linha_Homolog_Estado.Split("|")(4)
             Else
 
-                Dim _Linha_Versao_Unica As String = (From F As String In _Linhas_Resultado
-                                                     Select F).First
-                _Versao_Homolog = _Linha_Versao_Unica.Split("|")(2)
-
-
-                Dim _Linha_Senha_Unica As String = (From F As String In _Linhas_Resultado
-                                                    Select F).First
-                _Senha_Estado = _Linha_Senha_Unica.Split("|")(4)
+                Dim _Linha_Unica As String = _Linhas_Resultado.First
+                _Versao_Homolog = _Linha_Unica.Split("|")(2)
+                _Senha_Estado = _Linha_Unica.Split("|")(4)
 
             End If
 
