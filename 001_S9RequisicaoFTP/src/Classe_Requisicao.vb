@@ -1,5 +1,3 @@
-Imports S9_Requisicao_FTP.Classe_Requisicao_Noticias
-
 Public Class Classe_Requisicao
 
     '#Region "Instanciadores de Objetos"

@@ -7,11 +7,6 @@ Partial Public Class Classe_Requisicao_Noticias
 
         Dim Pasta_Requisicao As String = Nothing
         Dim Arquivos As nsoftware.IPWorks.DirEntry() = Nothing
-        Dim Arquivos_NOTICIAS As IEnumerable = Nothing
-        Dim Arquivos_CLIENTE As IEnumerable = Nothing
-        Dim Arquivos_PAPEIS As IEnumerable = Nothing
-        Dim Arquivos_LAYOUTS As IEnumerable = Nothing
-        Dim Arquivos_MENSAGENS As IEnumerable = Nothing
 
         Try
             Conectar()
