@@ -1,7 +1,9 @@
-Partial Public Class Classe_Requisicao_Noticias
+Public Class Classe_Requisicao_Noticias
     Inherits Classe_Requisicao
 
     Public Event Requisicao_Noticia_Concluida(ByVal Caminho_Arquivo_Noticia As String)
+
+#Region "Funções Publicas"
 
     Public Sub Requisitar_Noticia(ByVal Data_Requisicao As Date, Optional ByVal Criar_Arquivo_Compactado As Boolean = True)
 
@@ -65,4 +67,11 @@ Partial Public Class Classe_Requisicao_Noticias
         End Try
 
     End Sub
+
+#End Region
+
+#Region "Transferencia"
+
+#End Region
+
 End Class
