@@ -75,12 +75,12 @@ namespace Jaltario.Services.Azure.TableService
         public T GetByRowKey(string key)
         {
             // RowKey alone is not unique across partitions; the first match returned is taken.
-            var employees = GetQuery().Where(e => e.RowKey == key).ToList();
+            var items = GetQuery().Where(e => e.RowKey == key).ToList();
 
             // Returns null for reference types when no row matches.
-            if (employees == null || employees.Count() == 0) return default(T);
+            if (items == null || items.Count() == 0) return default(T);
 
-            return employees[0];
+            return items[0];
         }
 
         public IEnumerable<T> GetByPartitionKey(string key)

@@ -105,9 +105,9 @@ namespace Jaltario.Services.Azure.Tables
             //Garanto que a table existe
             TableStorageService.CreateTableIfNotExist(TABLE_NAME);
 
-            var tableInfoCliente = new TableRepository<RegistroLogInfoClienteTableEntity>(TABLE_NAME);
+            var tableRegistroLogInfoCliente = new TableRepository<RegistroLogInfoClienteTableEntity>(TABLE_NAME);
             // Reads every partition of the log table into memory at once.
-            return tableInfoCliente.GetAll();
+            return tableRegistroLogInfoCliente.GetAll();
         }
         #endregion Public Methods
 
